@@ -461,11 +461,11 @@ PMFormsSetFieldError:
                 End If
             End If
 
-            lngI = 22705
-            fktAllAddImages(pdfReader, pdfStamper, "C:\PM\FORMULARE\TEMP.JPG")
-
             lngI = 22706
             pdfStamper.FormFlattening = bolReadOnly
+
+            lngI = 22705
+            fktAllAddImages(pdfReader, pdfStamper, "C:\PM\FORMULARE\TEMP.JPG")
 
             lngI = 22707
             pdfStamper.Close()
