@@ -41,7 +41,7 @@ Public Class clsPMForms
 
         objrandom = New Random(Date.Now.Millisecond)
         strFormIn = strFormIn
-        strFormOut = "C:\PM\FORMULARE\" & objrandom.Next(100, 999) & ".PDF"
+        strFormOut = System.IO.Path.GetFullPath("C:\PM\FORMULARE\" & objrandom.Next(100, 999) & ".PDF")
 
         Dim strERROR As String
         strERROR = ""
@@ -465,7 +465,7 @@ PMFormsSetFieldError:
             pdfStamper.FormFlattening = bolReadOnly
 
             lngI = 22705
-            fktAllAddImages(pdfReader, pdfStamper, "C:\PM\FORMULARE\TEMP.JPG")
+            fktAllAddImages(pdfReader, pdfStamper, System.IO.Path.GetFullPath("C:\PM\FORMULARE\TEMP.JPG"))
 
             lngI = 22707
             pdfStamper.Close()
@@ -564,7 +564,7 @@ PMFormsFillFormError:
         ' Datenbankverbindung
         cnn.ConnectionString = strADOConnect
         cnn.Open()
-        strRepKomplett = fktAllGetImages(strAbfragestring, cnn, "C:\PM\FORMULARE\TEMP.JPG")
+        strRepKomplett = fktAllGetImages(strAbfragestring, cnn, System.IO.Path.GetFullPath("C:\PM\FORMULARE\TEMP.JPG"))
         cnn.Close()
 
         fktPMFormsGetImage = strRepKomplett
