@@ -496,7 +496,7 @@ PMFormsSetFieldError:
             lngI = 22713
 
             With prozess.StartInfo
-                .Arguments = strOhrResultPathName
+                .Arguments = """" & strOhrResultPathName & """"
                 .UseShellExecute = True
                 .WindowStyle = ProcessWindowStyle.Maximized
 
@@ -539,7 +539,7 @@ PMFormsFillFormError:
 
         If System.IO.File.Exists(strFile) Then
             With prozess.StartInfo
-                .Arguments = strFile
+                .Arguments = """" & strFile & """"
                 .UseShellExecute = True
                 .WindowStyle = ProcessWindowStyle.Maximized
 
