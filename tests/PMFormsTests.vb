@@ -116,7 +116,7 @@ Public Class PMFormsTests
         Dim objBilder As PdfDictionary
 
         IO.File.Copy("Bild.jpg", strTempJpg)
-        strDatei = objPMForms.fktPMFormsFillForm("AVM", "Ab", 42, 7, 42, 7, "(Lohn > 0)", False, True, Nothing, strADOConnect)
+        strDatei = Fuellen("AVM", Nothing, True)
 
         objReader = New PdfReader(strDatei)
         Assert.Empty(objReader.AcroFields.Fields)
@@ -131,8 +131,8 @@ Public Class PMFormsTests
         Assert.Equal(0, CInt(objPMForms.fktPMFormsShowPDF(CurDir() & "\Formulare\AV.PDF")))
     End Sub
 
-    Private Function Fuellen(ByVal strRepID As String, ByVal strParams As String(,)) As String
-        Return objPMForms.fktPMFormsFillForm(strRepID, "Ab", 42, 7, 42, 7, "(Lohn > 0)", False, False, strParams, strADOConnect)
+    Private Function Fuellen(ByVal strRepID As String, ByVal strParams As String(,), Optional ByVal bolReadOnly As Boolean = False) As String
+        Return objPMForms.fktPMFormsFillForm(strRepID, "Ab", 42, 7, 42, 7, "(Lohn > 0)", False, bolReadOnly, strParams, strADOConnect)
     End Function
 
     ' Eine Kopie des Standardformulars im Dokumentenordner
