@@ -38,6 +38,7 @@ Public Class clsPMForms
         Dim pdfAcroFields As iTextSharp.text.pdf.AcroFields
         Dim pdfReader As iTextSharp.text.pdf.PdfReader
         Dim pdfStamper As iTextSharp.text.pdf.PdfStamper
+        Dim pdfStream As System.IO.FileStream
 
         objrandom = New Random(Date.Now.Millisecond)
         strFormIn = strFormIn
@@ -53,7 +54,8 @@ Public Class clsPMForms
             ' Objekte erzeugen 
             ' Daten aus Vorlage lesen
             pdfReader = New iTextSharp.text.pdf.PdfReader(strFormIn)
-            pdfStamper = New iTextSharp.text.pdf.PdfStamper(pdfReader, New System.IO.FileStream(strFormOut, System.IO.FileMode.Create))
+            pdfStream = New System.IO.FileStream(strFormOut, System.IO.FileMode.Create)
+            pdfStamper = New iTextSharp.text.pdf.PdfStamper(pdfReader, pdfStream)
 
             ' Bearbeitungsdatei
             pdfAcroFields = pdfStamper.AcroFields
@@ -63,6 +65,7 @@ Public Class clsPMForms
             pdfStamper.FormFlattening = bolReadOnly
 
             pdfStamper.Close()
+            pdfStream.Close()
 
             System.IO.File.Delete(strFormIn)
             System.IO.File.Move(strFormOut, strFormIn)
@@ -95,6 +98,7 @@ PMFormsSetFieldError:
         Dim pdfAcroFields As iTextSharp.text.pdf.AcroFields
         Dim pdfReader As iTextSharp.text.pdf.PdfReader
         Dim pdfStamper As iTextSharp.text.pdf.PdfStamper
+        Dim pdfStream As System.IO.FileStream
 
         Dim misc As PMBAS3.Misc
         Dim prozess As System.Diagnostics.Process
@@ -228,7 +232,8 @@ PMFormsSetFieldError:
             ' Daten aus Vorlage lesen
             lngI = 22663
             pdfReader = New iTextSharp.text.pdf.PdfReader(strResultPathName)
-            pdfStamper = New iTextSharp.text.pdf.PdfStamper(pdfReader, New System.IO.FileStream(strOhrResultPathName, System.IO.FileMode.Create))
+            pdfStream = New System.IO.FileStream(strOhrResultPathName, System.IO.FileMode.Create)
+            pdfStamper = New iTextSharp.text.pdf.PdfStamper(pdfReader, pdfStream)
 
             ' Bearbeitungsdatei
             pdfAcroFields = pdfStamper.AcroFields
@@ -469,6 +474,7 @@ PMFormsSetFieldError:
 
             lngI = 22707
             pdfStamper.Close()
+            pdfStream.Close()
 
             lngI = 22708
             pdfReader.Close()
@@ -524,6 +530,7 @@ PMFormsFillFormError:
 
         If lngI > 22663 AndAlso pdfStamper IsNot Nothing Then
             pdfStamper.Close()
+            pdfStream.Close()
         End If
 
         If cnn.State = ADODB.ObjectStateEnum.adStateOpen Then

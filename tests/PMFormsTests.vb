@@ -50,6 +50,7 @@ Public Class PMFormsTests
         Dim strDatei As String = Kopie()
 
         Assert.Equal(0, CInt(objPMForms.fktPMFormsSetField(strDatei, "Name", "Erika Muster", False)))
+        Frei(strDatei)
         Assert.Equal("Erika Muster", Felder(strDatei)("Name"))
 
         Assert.Equal(0, CInt(objPMForms.fktPMFormsSetField(strDatei, "Ort", "Berlin", True)))
@@ -68,6 +69,7 @@ Public Class PMFormsTests
         Dim objFelder As Dictionary(Of String, String)
 
         Assert.StartsWith(strDokumente & "\MITARBEITER\000007\00000042\ARBEITSVERTRÄGE\AVMAb00000042.000007.", strDatei)
+        Frei(strDatei)
         objFelder = Felder(strDatei)
         Assert.Equal("Erika Muster", objFelder("Name"))
         Assert.Equal("Ja-1", objFelder("Befristet"))
@@ -141,6 +143,11 @@ Public Class PMFormsTests
         IO.Directory.CreateDirectory(strDokumente)
         IO.File.Copy(CurDir() & "\Formulare\AV.PDF", Kopie)
     End Function
+
+    ' Die Datei ist von keinem Stream mehr geöffnet
+    Private Shared Sub Frei(ByVal strDatei As String)
+        IO.File.Open(strDatei, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Close()
+    End Sub
 
     ' Die Formularfelder einer PDF-Datei mit ihren Werten
     Private Shared Function Felder(ByVal strDatei As String) As Dictionary(Of String, String)
