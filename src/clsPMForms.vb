@@ -179,7 +179,7 @@ PMFormsSetFieldError:
             objRs.Open(strMySQL, cnn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
 
             lngI = 22654
-            strResultPathName = objRs.Fields(0).Value.ToString()
+            If Not objRs.EOF Then strResultPathName = objRs.Fields(0).Value.ToString()
 
             lngI = 22655
             objRs.Close()

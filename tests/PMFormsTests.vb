@@ -95,6 +95,10 @@ Public Class PMFormsTests
 
         Assert.Equal("aus der Vorlage", Felder(Fuellen("AVM", Nothing))("Datum"))
         Assert.Equal("aus der Vorlage", Felder(Fuellen("AÜV", Nothing))("Datum"))
+
+        ' Ohne Datensatz gilt das Standardformular
+        Sql("DELETE FROM PM.tblPers")
+        Assert.Equal("", Felder(Fuellen("AVM", Nothing))("Datum"))
     End Sub
 
     <Fact>
