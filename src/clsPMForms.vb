@@ -520,7 +520,7 @@ PMFormsFillFormError:
         If strMyField <> "" Then
             strERROR = "Feld " & strMyField
             If objRsListe.State = ADODB.ObjectStateEnum.adStateOpen Then
-                strERROR = strERROR & "(Wert: " & objRsListe.Fields(strMyField).Value & ") "
+                strERROR = strERROR & "(Wert: " & fktFeldWert(objRsListe, strMyField) & ") "
             End If
             strERROR = strERROR & "konnte nicht gesetzt werden." & Chr(13) & "Zeile: " & lngI & Chr(13) & "Fehler: " & Err.Description
         Else

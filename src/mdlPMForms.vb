@@ -184,6 +184,15 @@ Module mdlPMForms
       End If
 
    End Function
+   '-------------------------------------------------------------------------------
+   'Sub     : fktFeldWert
+   'Funktion: Liest ein Feld eines ADO-Recordsets für eine Fehlermeldung; gibt es
+   '          das Feld nicht, ist der Wert Nothing statt eines neuen Fehlers
+   '-------------------------------------------------------------------------------
+   Public Function fktFeldWert(ByVal rs As ADODB.Recordset, ByVal strFeld As String) As Object
+      On Error Resume Next
+      fktFeldWert = rs.Fields(strFeld).Value
+   End Function
    '-----------------------------------------------------------------------------------------------
    'FUNKTION    : fktAllGetFilename
    'DATUM       : 30.08.2012
