@@ -214,6 +214,7 @@ PMFormsSetFieldError:
                 lngI = 22660
                 objRs.Close()
                 misc.fktMsg("Für den Vorgang " & strMyTblName & " ist kein Formular definiert.")
+                cnn.Close()
                 fktPMFormsFillForm = ""
                 Exit Function
             Else
@@ -488,6 +489,7 @@ PMFormsSetFieldError:
             ' Ende füllen
         Else
             misc.fktMsg("Das Basisformular " & strResultPathName & " existiert nicht.")
+            cnn.Close()
             fktPMFormsFillForm = ""
             Exit Function
         End If
