@@ -78,6 +78,7 @@ Public Class clsPMForms
 
 PMFormsSetFieldError:
         strERROR = MsgBox("Feld " & strFeld & " konnte nicht gesetzt werden." & Chr(13) & "Fehler: " & Err.Description, MsgBoxStyle.Exclamation, "Opti.PM® 5.60")
+        fktPMFormsSetField = -1
         Exit Function
 
     End Function
