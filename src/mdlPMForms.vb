@@ -640,7 +640,7 @@ Err_Handler:
       rstADO.Open(strSql, conADOPM, 2, 3)
 
       'Datei bei Binärdaten ausgeben
-      If rstADO.Fields(0).ActualSize > 0 Then
+      If Not rstADO.EOF AndAlso rstADO.Fields(0).ActualSize > 0 Then
          ' Jetzt wird das Bild ohne Aufwand auf die Festplatte gespeichert
          objMisc.fktMsg("Bild wird ausgelesen...")
 
@@ -656,13 +656,14 @@ Err_Handler:
          lngZeile = 22906
          ' adSaveCreateOverWrite replaces any file that appeared after the delete above.
          stream.SaveToFile(strFile, ADODB.SaveOptionsEnum.adSaveCreateOverWrite)
+         stream.Close()
 
          objMisc.fktMsg("")
       End If
 
       'Schließen des Recordsets
       lngZeile = 22907
-      ' The recordset is closed only on the success path; the error path exits without closing it.
+      ' The error path below closes it as well when it is still open.
       rstADO.Close()
 
       'Datei pb als gefüllt zurückgeben
@@ -676,6 +677,7 @@ Err_Handler:
 Err_Handler:
       strMsg = "Ein Bild konnte nicht ausgelesen werden." & vbCr & _
                "Fehler in Zeile " & CStr(lngZeile) & ": " & Err.Description
+      If rstADO.State = ADODB.ObjectStateEnum.adStateOpen Then rstADO.Close()
       ' The MsgBox result is returned as a String, e.g. "1" for OK, so callers can tell failure
       ' from the "" of success.
       fktAllGetImages = MsgBox(strMsg, vbExclamation, conPMVer)

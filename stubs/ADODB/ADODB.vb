@@ -141,4 +141,8 @@ Public Class Stream
     Public Sub SaveToFile(ByVal FileName As String, ByVal Options As SaveOptionsEnum)
         IO.File.WriteAllBytes(FileName, objDaten.ToArray())
     End Sub
+
+    Public Sub Close()
+        objDaten = Nothing
+    End Sub
 End Class
