@@ -225,11 +225,11 @@ Module mdlPMForms
       ' name ends in .ddMMyyyy.HHmmss.PDF from dat, so two calls within the same second with the
       ' same arguments return the same path.
       Select Case strTyp
-         ' The folder joins the 8-digit lngID2 and the 6-digit lngID3 with no separator, e.g. 42
-         ' and 7 give KUNDEN\00000042000007\ANGEBOTE; the file name is ANGA, the first two
+         ' The folder joins the 8-digit lngID2 and the 6-digit lngID3 with a dot, e.g. 42 and 7
+         ' give KUNDEN\00000042.000007\ANGEBOTE; the file name is ANGA, the first two
          ' characters of strID1, then 00000042.000007 and the timestamp.
          Case "ANGA"
-            strDir = strDir & "\KUNDEN\" & Format(lngID2, StrDup(8, "0")) & _
+            strDir = strDir & "\KUNDEN\" & Format(lngID2, StrDup(8, "0")) & "." & _
                      Format(lngID3, StrDup(6, "0")) & "\ANGEBOTE"
             ' The folder is created only when Dir reports it missing; CreateDirectory also creates
             ' any missing parent folders, so a fresh root works too.
