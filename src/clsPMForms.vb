@@ -77,7 +77,7 @@ Public Class clsPMForms
         End If
 
 PMFormsSetFieldError:
-        strERROR = MsgBox("Feld " & strFeld & " konnte nicht gesetzt werden." & Chr(13) & "Fehler: " & Err.Description, MsgBoxStyle.Exclamation, "Opti.PM® 5.60")
+        strERROR = MsgBox("Feld " & strFeld & " konnte nicht gesetzt werden." & vbCr & "Fehler: " & Err.Description, MsgBoxStyle.Exclamation, conPMVer)
         fktPMFormsSetField = -1
         Exit Function
 
@@ -193,11 +193,11 @@ PMFormsSetFieldError:
                         ' Falls ja = Ergebnisdatei existent?
                         strResultPathName = strResultPathName
                     Else
-                        strERROR = MsgBox("Die Datei " & strResultPathName & " existiert nicht." & Chr(13) & "Es wird das Standard-Formular benutzt.", MsgBoxStyle.Exclamation, "Opti.PM® 5.60")
+                        strERROR = MsgBox("Die Datei " & strResultPathName & " existiert nicht." & vbCr & "Es wird das Standard-Formular benutzt.", MsgBoxStyle.Exclamation, conPMVer)
                         strResultPathName = ""
                     End If
                 Else
-                    strERROR = MsgBox("Die Datei " & strResultPathName & " ist keine PDF-Datei." & Chr(13) & "Es wird das Standard-Formular benutzt.", MsgBoxStyle.Exclamation, "Opti.PM® 5.60")
+                    strERROR = MsgBox("Die Datei " & strResultPathName & " ist keine PDF-Datei." & vbCr & "Es wird das Standard-Formular benutzt.", MsgBoxStyle.Exclamation, conPMVer)
                     strResultPathName = ""
                 End If
             End If
@@ -219,7 +219,7 @@ PMFormsSetFieldError:
                 fktPMFormsFillForm = ""
                 Exit Function
             Else
-                strResultPathName = Psy(12, 1).ToString & "\Formulare\" & objRs.Fields(0).Value
+                strResultPathName = Psy(conPsy.conPMPath, 1).ToString & "\Formulare\" & objRs.Fields(0).Value
             End If
             objRs.Close()
         End If
@@ -525,11 +525,11 @@ PMFormsFillFormError:
             If objRsListe.State = ADODB.ObjectStateEnum.adStateOpen Then
                 strERROR = strERROR & "(Wert: " & fktFeldWert(objRsListe, strMyField) & ") "
             End If
-            strERROR = strERROR & "konnte nicht gesetzt werden." & Chr(13) & "Zeile: " & lngI & Chr(13) & "Fehler: " & Err.Description
+            strERROR = strERROR & "konnte nicht gesetzt werden." & vbCr & "Zeile: " & lngI & vbCr & "Fehler: " & Err.Description
         Else
-            strERROR = "Zeile: " & lngI & Chr(13) & "SQL: " & strMySQL & Chr(13) & "Fehler: " & Err.Description
+            strERROR = "Zeile: " & lngI & vbCr & "SQL: " & strMySQL & vbCr & "Fehler: " & Err.Description
         End If
-        strERROR = MsgBox(strERROR, MsgBoxStyle.Exclamation, "Opti.PM® 5.60")
+        strERROR = MsgBox(strERROR, MsgBoxStyle.Exclamation, conPMVer)
 
         If lngI > 22663 AndAlso pdfStamper IsNot Nothing Then
             pdfStamper.Close()
