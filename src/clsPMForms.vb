@@ -41,7 +41,6 @@ Public Class clsPMForms
         Dim pdfStream As System.IO.FileStream
 
         objrandom = New Random(Date.Now.Millisecond)
-        strFormIn = strFormIn
         strFormOut = System.IO.Path.GetFullPath("C:\PM\FORMULARE\" & objrandom.Next(100, 999) & ".PDF")
 
         Dim strERROR As String
@@ -123,8 +122,6 @@ PMFormsSetFieldError:
         objRs = New ADODB.Recordset
         strResultPathName = ""
 
-        cnn = New ADODB.Connection()
-
         objRsOhr = New ADODB.Recordset
         objRsListe = New ADODB.Recordset
 
@@ -191,7 +188,6 @@ PMFormsSetFieldError:
                 If UCase(Right(Trim(strResultPathName), 3)) = "PDF" Then
                     If System.IO.File.Exists(strResultPathName) Then
                         ' Falls ja = Ergebnisdatei existent?
-                        strResultPathName = strResultPathName
                     Else
                         strERROR = MsgBox("Die Datei " & strResultPathName & " existiert nicht." & vbCr & "Es wird das Standard-Formular benutzt.", MsgBoxStyle.Exclamation, conPMVer)
                         strResultPathName = ""
@@ -563,21 +559,15 @@ PMFormsFillFormError:
 
     Public Function fktPMFormsGetImage(ByVal strAbfragestring As String, ByVal strADOConnect As String) As String
         ' Get Images from DB to temporary Folder
-        Dim strRepKomplett As String
         Dim cnn As ADODB.Connection
-        strRepKomplett = strAbfragestring
-
-        cnn = New ADODB.Connection
         ' read all images of sql
 
         cnn = New ADODB.Connection
         ' Datenbankverbindung
         cnn.ConnectionString = strADOConnect
         cnn.Open()
-        strRepKomplett = fktAllGetImages(strAbfragestring, cnn, System.IO.Path.GetFullPath("C:\PM\FORMULARE\TEMP.JPG"))
+        fktPMFormsGetImage = fktAllGetImages(strAbfragestring, cnn, System.IO.Path.GetFullPath("C:\PM\FORMULARE\TEMP.JPG"))
         cnn.Close()
-
-        fktPMFormsGetImage = strRepKomplett
     End Function
 
     Public Function fktPMFormsClose() As String

@@ -215,10 +215,10 @@ Module mdlPMForms
       blnErr = True
       dat = Now
       ' Verzeichnis bilden
-      If CStr(Psy(conPsy.conDokumente, 1)) & "" = "" Then
+      If Psy(conPsy.conDokumente, 1) = "" Then
          strDir = "C:\PM\DOKUMENTE"
       Else
-         strDir = CStr(Psy(conPsy.conDokumente, 1))
+         strDir = Psy(conPsy.conDokumente, 1)
       End If
 
       ' The type code picks the subfolder and which numeric IDs name it and the file; every file
@@ -611,16 +611,12 @@ Err_Handler:
                                    strFile As String) As String
       ' Runs the given query, writes the binary content of the first field in the first row to
       ' strFile, and returns "" on success or a non-empty text on failure.
-      Dim strSql As String
       Dim objMisc As PMBAS3.Misc
       Dim rstADO As ADODB.Recordset
       Dim strMsg As String, lngZeile As Integer
 
       On Error GoTo Err_Handler
 
-      ' The query text is run as given; it must select the image column first, because only
-      ' Fields(0) is read.
-      strSql = strAbfragestring
       strMsg = ""
       rstADO = New ADODB.Recordset
       ' Misc comes from PMBAS3; fktMsg is called with a text before the write and with "" after
@@ -637,7 +633,9 @@ Err_Handler:
       'Datenquelle öffnen
       lngZeile = 22901
       ' In ADO, 2 is adOpenDynamic and 3 is adLockOptimistic.
-      rstADO.Open(strSql, conADOPM, 2, 3)
+      ' The query text is run as given; it must select the image column first, because only
+      ' Fields(0) is read.
+      rstADO.Open(strAbfragestring, conADOPM, 2, 3)
 
       'Datei bei Binärdaten ausgeben
       If Not rstADO.EOF AndAlso rstADO.Fields(0).ActualSize > 0 Then
