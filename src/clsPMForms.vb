@@ -92,7 +92,7 @@ PMFormsSetFieldError:
         Dim strMySQL As String
         Dim cnn As ADODB.Connection
 
-        Dim lngI As Integer
+        Dim lngZeile As Integer
         Dim lngJ As Long
 
         Dim pdfAcroFields As iTextSharp.text.pdf.AcroFields
@@ -137,7 +137,7 @@ PMFormsSetFieldError:
 
         On Error GoTo PMFormsFillFormError
 
-        lngI = 22650
+        lngZeile = 22650
 
         ' Datenbankverbindung
         cnn = New ADODB.Connection
@@ -146,14 +146,14 @@ PMFormsSetFieldError:
 
         ' Begin Read TemplateFile from DB
 
-        lngI = 22651
+        lngZeile = 22651
 
         ' DBTable ermitteln
         ' Zuerst alles auf Vorgang 1
         strMyTblName = Left(strRepID, 3)
 
         ' Individuelle Einschränkung für strResutlPathName
-        lngI = 22652
+        lngZeile = 22652
         Select Case strMyTblName
             Case "AVM"
                 strMyTable = "tblPers"
@@ -173,16 +173,16 @@ PMFormsSetFieldError:
         End Select
 
         If strMyTable <> "" Then
-            lngI = 22653
+            lngZeile = 22653
             objRs.Open(strMySQL, cnn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
 
-            lngI = 22654
+            lngZeile = 22654
             If Not objRs.EOF Then strResultPathName = objRs.Fields(0).Value.ToString()
 
-            lngI = 22655
+            lngZeile = 22655
             objRs.Close()
 
-            lngI = 22656
+            lngZeile = 22656
             If strResultPathName <> "" Then
                 ' Prüfen ob es eine Dateilink auf eine PDF-Datei ist.
                 If UCase(Right(Trim(strResultPathName), 3)) = "PDF" Then
@@ -201,14 +201,14 @@ PMFormsSetFieldError:
 
         If strResultPathName = "" Then
             ' Falls nein das RepFilename = Standardfile benutzen
-            lngI = 22657
+            lngZeile = 22657
 
             strMySQL = "SELECT TOP 1 RepFilename FROM PM.tblPDFRepFields WHERE (RepFilename IS NOT NULL) AND (RepID='" & Replace(strMyTblName, "'", "''") & "');"
-            lngI = 22658
+            lngZeile = 22658
             objRs.Open(strMySQL, cnn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
-            lngI = 22659
+            lngZeile = 22659
             If objRs.EOF Then
-                lngI = 22660
+                lngZeile = 22660
                 objRs.Close()
                 misc.fktMsg("Für den Vorgang " & strMyTblName & " ist kein Formular definiert.")
                 cnn.Close()
@@ -220,15 +220,15 @@ PMFormsSetFieldError:
             objRs.Close()
         End If
 
-        lngI = 22661
+        lngZeile = 22661
         strOhrResultPathName = fktAllGetFilename(strRepID, strID1, lngIDDatei1, lngIDDatei2, lngIDVorgang1, lngIDVorgang2)
 
-        lngI = 22662
+        lngZeile = 22662
         If System.IO.File.Exists(strResultPathName) Then
 
             ' Objekte erzeugen 
             ' Daten aus Vorlage lesen
-            lngI = 22663
+            lngZeile = 22663
             pdfReader = New iTextSharp.text.pdf.PdfReader(strResultPathName)
             pdfStream = New System.IO.FileStream(strOhrResultPathName, System.IO.FileMode.Create)
             pdfStamper = New iTextSharp.text.pdf.PdfStamper(pdfReader, pdfStream)
@@ -239,14 +239,14 @@ PMFormsSetFieldError:
             ' Füllen
             ' RepFields in die Datei
             strMySQL = "SELECT DBTable FROM PM.tblPDFRepFields WHERE (DBTable IS NOT NULL) AND (RepID='" & Replace(strMyTblName, "'", "''") & "') GROUP BY DBTable;"
-            lngI = 22664
+            lngZeile = 22664
             objRs.Open(strMySQL, cnn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
 
-            lngI = 22665
+            lngZeile = 22665
             If Not objRs.EOF Then
 
                 Do
-                    lngI = 22666
+                    lngZeile = 22666
                     strMyTable = objRs.Fields(0).Value.ToString()
                     strMySQL = strMyTable
                     strMySQL = objRegExEngine.Replace(strMySQL, "%lngID2%", lngIDVorgang1)
@@ -256,40 +256,40 @@ PMFormsSetFieldError:
                         strMySQL = objRegExEngine.Replace(strMySQL, "%strFilter%", strFilter)
                     End If
 
-                    lngI = 22667
+                    lngZeile = 22667
                     objRsListe.Open(strMySQL, cnn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
-                    lngI = 22668
+                    lngZeile = 22668
                     If Not objRsListe.EOF Then
                         strMySQL = "SELECT COUNT(*) FROM PM.tblPDFRepFields WHERE (DBTable='" & Replace(strMyTable, "'", "''") & "') AND (RepID='" & Replace(strMyTblName, "'", "''") & "');"
-                        lngI = 22669
+                        lngZeile = 22669
                         objRsOhr.Open(strMySQL, cnn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
-                        lngI = 22670
+                        lngZeile = 22670
                         lngJ = CheckDBNull(objRsOhr.Fields(0).Value, enumObjectType.IntType)
                         objRsOhr.Close()
                         If lngJ > 0 Then
-                            lngI = 22671
+                            lngZeile = 22671
                             misc.fktMsg("Datenbankfelder ausfüllen...", -lngJ)
 
                             lngJ = 0
 
                             strMySQL = "SELECT * FROM PM.tblPDFRepFields WHERE (DBTable='" & Replace(strMyTable, "'", "''") & "') AND (RepID='" & Replace(strMyTblName, "'", "''") & "');"
-                            lngI = 22672
+                            lngZeile = 22672
                             objRsOhr.Open(strMySQL, cnn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
 
-                            lngI = 22673
+                            lngZeile = 22673
                             Do
                                 If (objRsOhr.Fields("DBField").Value.ToString() & "") <> "" Then
-                                    lngI = 22674
+                                    lngZeile = 22674
                                     strMyField = objRsOhr.Fields("DBField").Value.ToString() & ""
-                                    lngI = 22675
+                                    lngZeile = 22675
                                     strMyTyp = objRsOhr.Fields("DBTyp").Value.ToString() & ""
-                                    lngI = 22676
+                                    lngZeile = 22676
                                     strRepField = objRsOhr.Fields("RepField").Value.ToString() & ""
 
                                     If strRepField <> "" Then
                                         Select Case strMyTyp
                                             Case "JN"
-                                                lngI = 22677
+                                                lngZeile = 22677
                                                 If ((objRsListe.Fields(strMyField).Value & "") <> "") Then
                                                     If (objRsListe.Fields(strMyField).Value = 0) Then
                                                         strMyValue = "Ja-2"
@@ -299,7 +299,7 @@ PMFormsSetFieldError:
                                                     pdfAcroFields.SetField(strRepField, strMyValue)
                                                 End If
                                             Case "YN"
-                                                lngI = 22678
+                                                lngZeile = 22678
                                                 If ((objRsListe.Fields(strMyField).Value & "") <> "") Then
                                                     If (objRsListe.Fields(strMyField).Value = 0) Then
                                                         strMyValue = "No"
@@ -309,7 +309,7 @@ PMFormsSetFieldError:
                                                     pdfAcroFields.SetField(strRepField, strMyValue)
                                                 End If
                                             Case "J"
-                                                lngI = 22679
+                                                lngZeile = 22679
                                                 If ((objRsListe.Fields(strMyField).Value & "") <> "") Then
                                                     If (objRsListe.Fields(strMyField).Value = 0) Then
                                                         strMyValue = "Nein"
@@ -319,7 +319,7 @@ PMFormsSetFieldError:
                                                     pdfAcroFields.SetField(strRepField, strMyValue)
                                                 End If
                                             Case "Y"
-                                                lngI = 22680
+                                                lngZeile = 22680
                                                 If ((objRsListe.Fields(strMyField).Value & "") <> "") Then
                                                     If (objRsListe.Fields(strMyField).Value = 0) Then
                                                         strMyValue = "No"
@@ -329,7 +329,7 @@ PMFormsSetFieldError:
                                                     pdfAcroFields.SetField(strRepField, strMyValue)
                                                 End If
                                             Case "Ja-1", "Ja-2", "Ja-3", "Ja-4", "Ja-5"
-                                                lngI = 22681
+                                                lngZeile = 22681
                                                 If ((objRsListe.Fields(strMyField).Value & "") <> "") Then
                                                     If (objRsListe.Fields(strMyField).Value <> 0) Then
                                                         strMyValue = strMyTyp
@@ -337,7 +337,7 @@ PMFormsSetFieldError:
                                                     End If
                                                 End If
                                             Case "F1"
-                                                lngI = 22682
+                                                lngZeile = 22682
                                                 If IsNumeric(objRsListe.Fields(strMyField).Value) Then
                                                     If CheckDBNull(objRsListe.Fields(strMyField).Value, enumObjectType.StrType) = 0 Then
                                                         strMyValue = "0,0"
@@ -347,7 +347,7 @@ PMFormsSetFieldError:
                                                     pdfAcroFields.SetField(strRepField, strMyValue)
                                                 End If
                                             Case "F2"
-                                                lngI = 22683
+                                                lngZeile = 22683
                                                 If IsNumeric(objRsListe.Fields(strMyField).Value) Then
                                                     If CheckDBNull(objRsListe.Fields(strMyField).Value, enumObjectType.StrType) = 0 Then
                                                         strMyValue = "0,00"
@@ -357,7 +357,7 @@ PMFormsSetFieldError:
                                                     pdfAcroFields.SetField(strRepField, strMyValue)
                                                 End If
                                             Case "P"
-                                                lngI = 22684
+                                                lngZeile = 22684
                                                 If IsNumeric(objRsListe.Fields(strMyField).Value) Then
                                                     If CheckDBNull(objRsListe.Fields(strMyField).Value, enumObjectType.StrType) = 0 Then
                                                         strMyValue = "0 %"
@@ -367,20 +367,20 @@ PMFormsSetFieldError:
                                                     pdfAcroFields.SetField(strRepField, strMyValue)
                                                 End If
                                             Case Else
-                                                lngI = 22685
+                                                lngZeile = 22685
                                                 strMyValue = objRsListe.Fields(strMyField).Value & ""
 
                                                 strMyValue = Trim(strMyValue)
-                                                lngI = 22686
+                                                lngZeile = 22686
                                                 If strMyValue <> "" Then
-                                                    lngI = 22687
+                                                    lngZeile = 22687
                                                     pdfAcroFields.SetField(strRepField, strMyValue)
                                                 End If
                                         End Select
                                     End If
                                 End If
 
-                                lngI = 22688
+                                lngZeile = 22688
                                 objRsOhr.MoveNext()
 
                                 lngJ = lngJ + 1
@@ -392,69 +392,69 @@ PMFormsSetFieldError:
                         misc.fktMsg("", 0)
                     End If
 
-                    lngI = 22689
+                    lngZeile = 22689
                     objRsListe.Close()
 
-                    lngI = 22690
+                    lngZeile = 22690
                     objRs.MoveNext()
                 Loop While Not objRs.EOF
             End If
 
-            lngI = 22691
+            lngZeile = 22691
             objRs.Close()
 
             ' Fixe Felder eintragen:
             strMySQL = "SELECT COUNT(*) FROM PM.tblPDFRepFields WHERE (DBTable IS NULL) AND (DBField IS NULL) AND (RepID='" & Replace(strMyTblName, "'", "''") & "');"
-            lngI = 22692
+            lngZeile = 22692
             objRsOhr.Open(strMySQL, cnn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
-            lngI = 22693
+            lngZeile = 22693
             lngJ = CheckDBNull(objRsOhr.Fields(0).Value, enumObjectType.IntType)
             objRsOhr.Close()
             If lngJ > 0 Then
-                lngI = 22694
+                lngZeile = 22694
                 misc.fktMsg("Fixe Felder ausfüllen...", -lngJ)
 
                 lngJ = 0
                 strMySQL = "SELECT RepField, DBTyp FROM PM.tblPDFRepFields WHERE (DBTable IS NULL) AND (DBField IS NULL) AND (RepID='" & Replace(strMyTblName, "'", "''") & "');"
-                lngI = 22695
+                lngZeile = 22695
                 objRsOhr.Open(strMySQL, cnn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
-                lngI = 22696
+                lngZeile = 22696
                 Do
-                    lngI = 22697
+                    lngZeile = 22697
                     strRepField = objRsOhr.Fields("RepField").Value.ToString() & ""
                     strMyValue = objRsOhr.Fields("DBTyp").Value.ToString() & ""
                     If strMyValue <> "" Then
-                        lngI = 22698
+                        lngZeile = 22698
                         pdfAcroFields.SetField(strRepField, strMyValue)
                     End If
-                    lngI = 22699
+                    lngZeile = 22699
                     objRsOhr.MoveNext()
 
                     lngJ = lngJ + 1
                     misc.fktMsg("Fixe Felder ausfüllen...", lngJ)
 
                 Loop While Not objRsOhr.EOF
-                lngI = 22700
+                lngZeile = 22700
                 objRsOhr.Close()
                 misc.fktMsg("", 0)
             End If
 
             ' Variable Felder eintragen:
-            lngI = 22701
+            lngZeile = 22701
             If Not IsNothing(refRepParams) Then
                 lngJ = refRepParams.GetUpperBound(0)
 
                 If lngJ >= 0 Then
                     misc.fktMsg("Variable Felder ausfüllen...", -lngJ)
 
-                    lngI = 22702
+                    lngZeile = 22702
                     For lngJ = refRepParams.GetLowerBound(0) To refRepParams.GetUpperBound(0)
-                        lngI = 22703
+                        lngZeile = 22703
                         strRepField = refRepParams(lngJ, 0)
                         strMyValue = refRepParams(lngJ, 1)
 
                         If strMyValue <> "" Then
-                            lngI = 22704
+                            lngZeile = 22704
                             pdfAcroFields.SetField(strRepField, strMyValue)
 
                             misc.fktMsg("Variable Felder ausfüllen...", lngJ)
@@ -464,23 +464,23 @@ PMFormsSetFieldError:
                 End If
             End If
 
-            lngI = 22706
+            lngZeile = 22706
             pdfStamper.FormFlattening = bolReadOnly
 
-            lngI = 22705
+            lngZeile = 22705
             fktAllAddImages(pdfReader, pdfStamper, System.IO.Path.GetFullPath("C:\PM\FORMULARE\TEMP.JPG"))
 
-            lngI = 22707
+            lngZeile = 22707
             pdfStamper.Close()
             pdfStream.Close()
 
-            lngI = 22708
+            lngZeile = 22708
             pdfReader.Close()
 
-            lngI = 22709
+            lngZeile = 22709
             pdfStamper = Nothing
 
-            lngI = 22710
+            lngZeile = 22710
             pdfReader = Nothing
 
             ' Ende füllen
@@ -491,14 +491,14 @@ PMFormsSetFieldError:
             Exit Function
         End If
 
-        lngI = 22711
+        lngZeile = 22711
         cnn.Close()
 
-        lngI = 22712
+        lngZeile = 22712
         misc = Nothing
 
         If bolOpen Then
-            lngI = 22713
+            lngZeile = 22713
 
             With prozess.StartInfo
                 .Arguments = """" & strOhrResultPathName & """"
@@ -512,7 +512,7 @@ PMFormsSetFieldError:
             prozess.Dispose()
         End If
         fktPMFormsFillForm = strOhrResultPathName
-        lngI = 22714
+        lngZeile = 22714
 
         Exit Function
 PMFormsFillFormError:
@@ -521,13 +521,13 @@ PMFormsFillFormError:
             If objRsListe.State = ADODB.ObjectStateEnum.adStateOpen Then
                 strERROR = strERROR & "(Wert: " & fktFeldWert(objRsListe, strMyField) & ") "
             End If
-            strERROR = strERROR & "konnte nicht gesetzt werden." & vbCr & "Zeile: " & lngI & vbCr & "Fehler: " & Err.Description
+            strERROR = strERROR & "konnte nicht gesetzt werden." & vbCr & "Zeile: " & lngZeile & vbCr & "Fehler: " & Err.Description
         Else
-            strERROR = "Zeile: " & lngI & vbCr & "SQL: " & strMySQL & vbCr & "Fehler: " & Err.Description
+            strERROR = "Zeile: " & lngZeile & vbCr & "SQL: " & strMySQL & vbCr & "Fehler: " & Err.Description
         End If
         strERROR = MsgBox(strERROR, MsgBoxStyle.Exclamation, conPMVer)
 
-        If lngI > 22663 AndAlso pdfStamper IsNot Nothing Then
+        If lngZeile > 22663 AndAlso pdfStamper IsNot Nothing Then
             pdfStamper.Close()
             pdfStream.Close()
         End If
